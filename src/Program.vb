@@ -42,7 +42,7 @@ Module Program
         Try
             ' The COM class is late-bound by ProgID; Nothing means OPOS.CashDrawer is not
             ' registered on this machine.
-            Dim opos As Type = Type.GetTypeFromProgID("OPOS.CashDrawer")
+            Dim opos As Type = CashDrawerType()
             If opos Is Nothing Then
                 Console.WriteLine("ERROR")
                 Return
@@ -93,10 +93,20 @@ Module Program
         End If
     End Sub
     
+    ''' <summary>
+    ''' OPOS_STANDIN, when set, is the path of an assembly whose OPOS.CashDrawer class stands in
+    ''' for the COM control object; unset, the class is looked up by its ProgID.
+    ''' </summary>
+    Private Function CashDrawerType() As Type
+        Dim standIn As String = Environment.GetEnvironmentVariable("OPOS_STANDIN")
+        If String.IsNullOrEmpty(standIn) Then Return Type.GetTypeFromProgID("OPOS.CashDrawer")
+        Return Reflection.Assembly.LoadFrom(standIn).GetType("OPOS.CashDrawer")
+    End Function
+    
     Public Sub OpenCashDrawer(deviceName As String)
         Try
             Log("[DEBUG] Looking up OPOS.CashDrawer COM object...", True)
-            Dim opos As Type = Type.GetTypeFromProgID("OPOS.CashDrawer")
+            Dim opos As Type = CashDrawerType()
             
             If opos Is Nothing Then
                 Log("[ERROR] OPOS.CashDrawer not found. Is OPOS_CCOs installed?")
