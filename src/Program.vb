@@ -15,7 +15,7 @@ Module Program
         ' Derive device name from executable filename
         ' e.g. "POSPrinter1.exe" → "POSPrinter1"
         Dim deviceName As String = Path.GetFileNameWithoutExtension(
-            Diagnostics.Process.GetCurrentProcess().MainModule.FileName)
+            Process.GetCurrentProcess().MainModule.FileName)
         
         ' Checked before debug handling, so --status never opens the drawer and ignores --debug.
         If args.Any(Function(a) a.ToLower() = "--status") Then
