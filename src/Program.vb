@@ -144,7 +144,7 @@ Module Program
             Log($"[DEBUG] DeviceEnabled is now: {enabled}", True)
             
             Log("[DEBUG] Calling OpenDrawer()...", True)
-            result = CInt(opos.InvokeMember("OpenDrawer", Reflection.BindingFlags.InvokeMethod, Nothing, drawer, New Object() {}))
+            result = CInt(opos.InvokeMember("OpenDrawer", Reflection.BindingFlags.InvokeMethod, Nothing, drawer, Nothing))
             Log($"[DEBUG] OpenDrawer returned: {result}", True)
             
             ' A failed OpenDrawer still falls through to teardown so the claim is released.
